@@ -216,7 +216,9 @@ namespace UpdateIxmenex
     {
       if (e.Error != null || e.Cancelled)
       {
+        Error = e.Error ?? Error;
         ReportProgress(ProgressStatuses.Error);
+        ReleaseLock();
       }
       else
       {

@@ -118,6 +118,8 @@ namespace UpdateIxmenex.Tests
       Run(downloader);
       _zipMissing = false;
       Assert.Equal(Downloader.ProgressStatuses.Error, downloader.Status);
+      Assert.Contains("404", downloader.Error.Message);
+      Assert.True(WaitFor(Downloader.CanGetLock));
     }
 
     [Fact]

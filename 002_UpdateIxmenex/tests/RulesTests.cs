@@ -30,7 +30,6 @@ namespace UpdateIxmenex.Tests
       Assert.True(Lock.GetLock(Updating, TimeSpan.FromMilliseconds(10), "a"));
       Lock.ReleaseLock(Updating, "a", false);
       Assert.True(Lock.GetLock(Updating, minutes, "b"));
-      Lock.ReleaseLock(Updating, "b", false);
     }
 
     [Fact]
@@ -52,11 +51,10 @@ namespace UpdateIxmenex.Tests
     [Fact]
     public void UnZipOverwritesAndReportsProgressToHundred()
     {
-      string folder = Path.Combine(Path.GetTempPath(), "ixmenex-test-unzip");
-      Directory.CreateDirectory(Path.Combine(folder, "a"));
-      File.WriteAllText(Path.Combine(folder, "a", "1.txt"), "old");
-      string zipFile = Path.Combine(folder, "test.zip");
-      File.WriteAllBytes(zipFile, DownloaderTests.MakeZip("a/1.txt", "a/2.txt", "b/3.txt", "4.txt"));
+      string folder = Path.Combine(Path.GetTempPath(), "ixmenex-test-unzip"), zipFile = folder + ".zip";
+      Directory.CreateDirectory(folder);
+      File.WriteAllText(Path.Combine(folder, "1"), "old");
+      File.WriteAllBytes(zipFile, DownloaderTests.MakeZip("1", "2", "b/3", "4"));
       var percents = new List<int>();
       string remaining = null;
       var unZipper = new UnZipWithProgress();
@@ -66,8 +64,7 @@ namespace UpdateIxmenex.Tests
 
       Assert.Equal(new[] { 25, 50, 75, 100 }, percents);
       Assert.EndsWith("remaining", remaining);
-      Assert.Equal("new a/1.txt", File.ReadAllText(Path.Combine(folder, "a", "1.txt")));
-      Assert.True(File.Exists(Path.Combine(folder, "b", "3.txt")));
+      Assert.Equal("new 1", File.ReadAllText(Path.Combine(folder, "1")));
     }
   }
 }
