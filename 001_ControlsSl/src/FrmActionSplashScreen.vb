@@ -39,11 +39,12 @@ Public Class FrmActionSplashScreen
 #Region "Ui Refresh"
     ''' <summary>
     ''' Invalidate then Update paints synchronously, so changes show while the UI thread is busy
-    ''' with the long operation.
+    ''' with the long operation; the label is a window of its own, so it is updated too.
     ''' </summary>
     Private Sub RefreshUi()
         Invalidate()
         Update()
+        lblMessage.Update()
     End Sub
 
 #End Region
