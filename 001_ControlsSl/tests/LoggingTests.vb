@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-
 Public Class LoggingTests
     Private ReadOnly _logFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Ixmenex", "Logs", "ControlsSl.log")
 

@@ -25,7 +25,7 @@ namespace UpdateIxmenex.Tests
     public DownloaderTests()
     {
       Db.Execute("DELETE FROM update_versions; DELETE FROM system_settings");
-      Db.Execute("INSERT INTO system_settings VALUES ('1.0', @url, @folder)", "url", Url, "folder", Folder);
+      Db.Execute("INSERT INTO system_settings VALUES (@version, @url, @folder)", "version", "1.0", "url", Url, "folder", Folder);
       if (Directory.Exists(Folder)) Directory.Delete(Folder, true);
       Downloader.ClearLock();
     }
