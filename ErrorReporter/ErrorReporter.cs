@@ -21,7 +21,7 @@ namespace ErrorReporter
 
     public void SendError(string source, Exception ex, string[] additionalInfo)
     {
-      Send(ErrorLogger.Report(_projectName, source, ErrorLogger.Describe(ex), additionalInfo));
+      SendMessage(source, ErrorLogger.Describe(ex), additionalInfo);
     }
 
     public void SendMessage(string source, string message, string[] additionalInfo)
@@ -29,7 +29,7 @@ namespace ErrorReporter
       Send(ErrorLogger.Report(_projectName, source, message, additionalInfo));
     }
 
-    private void Send(string report)
+    internal void Send(string report)
     {
       using (var client = new WebClient { Proxy = null, Encoding = Encoding.UTF8 })
         client.UploadString(_serverUrl ?? Environment.GetEnvironmentVariable("IXMENEX_ERROR_URL"), report);
@@ -46,18 +46,13 @@ namespace ErrorReporter
 
     public static void LogToFile(string projectName, string source, Exception ex, string[] additionalInfo, bool sendReport)
     {
-      if (sendReport) new ErrorReporter(projectName, null).SendError(source, ex, additionalInfo);
-      Append(projectName, Report(projectName, source, Describe(ex), additionalInfo));
+      LogToFile(projectName, source, Describe(ex), additionalInfo, sendReport);
     }
 
     public static void LogToFile(string projectName, string source, string message, string[] additionalInfo, bool sendReport)
     {
-      if (sendReport) new ErrorReporter(projectName, null).SendMessage(source, message, additionalInfo);
-      Append(projectName, Report(projectName, source, message, additionalInfo));
-    }
-
-    private static void Append(string projectName, string report)
-    {
+      string report = Report(projectName, source, message, additionalInfo);
+      if (sendReport) new ErrorReporter(projectName, null).Send(report);
       string folder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Ixmenex", "Logs");
       Directory.CreateDirectory(folder);
       File.AppendAllText(Path.Combine(folder, projectName + ".log"), $"{DateTime.Now:yyyy-MM-dd HH:mm:ss}{Environment.NewLine}{report}{Environment.NewLine}");
