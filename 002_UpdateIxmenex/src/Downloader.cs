@@ -216,15 +216,21 @@ namespace UpdateIxmenex
     {
       if (e.Error != null || e.Cancelled)
       {
-        Error = e.Error ?? Error;
-        ReportProgress(ProgressStatuses.Error);
+        ResetDownload(e.Error ?? Error);
         ReleaseLock();
       }
       else
       {
-        UnZip();
-        _uv.SetStatus(UpdateVersion.Statuses.Valid);
-        ReportProgress(ProgressStatuses.Complete, 100);
+        try
+        {
+          UnZip();
+          _uv.SetStatus(UpdateVersion.Statuses.Valid);
+          ReportProgress(ProgressStatuses.Complete, 100);
+        }
+        catch (Exception ex)
+        {
+          ResetDownload(ex);
+        }
         ReleaseLock();
       }
     }

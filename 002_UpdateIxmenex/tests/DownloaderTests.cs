@@ -19,7 +19,7 @@ namespace UpdateIxmenex.Tests
   {
     private static readonly string Folder = Path.Combine(Path.GetTempPath(), "ixmenex-test-versions");
     private static readonly string Url = StartUpdateServer();
-    private static bool _zipMissing;
+    private static byte[] _zip;
     private static readonly ManualResetEventSlim Flowing = new ManualResetEventSlim(true);
 
     public DownloaderTests()
@@ -28,6 +28,7 @@ namespace UpdateIxmenex.Tests
       Db.Execute("INSERT INTO system_settings VALUES (@version, @url, @folder)", "version", "1.0", "url", Url, "folder", Folder);
       if (Directory.Exists(Folder)) Directory.Delete(Folder, true);
       Downloader.ClearLock();
+      _zip = MakeZip("index.html", "css/site.css");
     }
 
     internal static byte[] MakeZip(params string[] names)
@@ -39,7 +40,7 @@ namespace UpdateIxmenex.Tests
       return bytes.ToArray();
     }
 
-    // Serves version 1.0's change log and zip; while Flowing is reset, the zip stops after its first bytes.
+    // Serves version 1.0's change log and _zip (404 when null); while Flowing is reset, the zip stops after its first bytes.
     private static string StartUpdateServer()
     {
       var probe = new TcpListener(IPAddress.Loopback, 0);
@@ -49,14 +50,14 @@ namespace UpdateIxmenex.Tests
       var listener = new HttpListener();
       listener.Prefixes.Add(url);
       listener.Start();
-      byte[] zip = MakeZip("index.html", "css/site.css"), changeLog = MakeZip("changes");
+      byte[] changeLog = MakeZip("changes");
       Task.Run(() =>
       {
         while (true)
         {
           HttpListenerContext context = listener.GetContext();
           string path = context.Request.Url.AbsolutePath;
-          byte[] body = path == "/1.0.changelog.txt" ? changeLog : path == "/1.0.zip" && !_zipMissing ? zip : null;
+          byte[] body = path == "/1.0.changelog.txt" ? changeLog : path == "/1.0.zip" ? _zip : null;
           try
           {
             if (body == null) context.Response.StatusCode = 404;
@@ -65,7 +66,7 @@ namespace UpdateIxmenex.Tests
               context.Response.ContentLength64 = body.Length;
               context.Response.OutputStream.Write(body, 0, 10);
               context.Response.OutputStream.Flush();
-              if (body == zip) Flowing.Wait(10000);
+              if (body == _zip) Flowing.Wait(10000);
               context.Response.OutputStream.Write(body, 10, body.Length - 10);
             }
             context.Response.Close();
@@ -110,15 +111,18 @@ namespace UpdateIxmenex.Tests
       Assert.Equal(Downloader.ProgressStatuses.Idle, downloader.Status);
     }
 
-    [Fact]
-    public void ZipMissingOnServerEndsInError()
+    [Theory]
+    [InlineData(false, "404")]
+    [InlineData(true, "Central Directory")]
+    public void MissingOrCorruptZipEndsInErrorAndRemovesTheFiles(bool corrupt, string message)
     {
-      _zipMissing = true;
+      _zip = corrupt ? new byte[20] : null;
       var downloader = new Downloader();
       Run(downloader);
-      _zipMissing = false;
       Assert.Equal(Downloader.ProgressStatuses.Error, downloader.Status);
-      Assert.Contains("404", downloader.Error.Message);
+      Assert.Contains(message, downloader.Error.Message);
+      Assert.Empty(Directory.GetFiles(Path.Combine(Folder, "1.0")));
+      Assert.Equal(UpdateVersion.Statuses.Invalid, UpdateVersion.GetByVersion("1.0").Status);
       Assert.True(WaitFor(Downloader.CanGetLock));
     }
 
