@@ -30,6 +30,7 @@ namespace UpdateIxmenex.Tests
       Assert.True(Lock.GetLock(Updating, TimeSpan.FromMilliseconds(10), "a"));
       Lock.ReleaseLock(Updating, "a", false);
       Assert.True(Lock.GetLock(Updating, minutes, "b"));
+      Lock.ReleaseLock(Updating, "", true);
     }
 
     [Fact]
