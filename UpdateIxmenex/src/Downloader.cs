@@ -64,19 +64,19 @@ namespace UpdateIxmenex
       [MethodImpl(MethodImplOptions.Synchronized)]
       set
       {
-        DownloadProgressChangedEventHandler DownloadProgressChangedEventHandler = new DownloadProgressChangedEventHandler(downloader_DownloadProgressChanged);
-        AsyncCompletedEventHandler AsyncCompletedEventHandler = new AsyncCompletedEventHandler(downloader_DownloadFileCompleted);
-        if ((__downloader != null))
+        DownloadProgressChangedEventHandler progressHandler = downloader_DownloadProgressChanged;
+        AsyncCompletedEventHandler completedHandler = downloader_DownloadFileCompleted;
+        if (__downloader != null)
         {
-          __downloader.DownloadProgressChanged -= DownloadProgressChangedEventHandler;
-          __downloader.DownloadFileCompleted -= AsyncCompletedEventHandler;
+          __downloader.DownloadProgressChanged -= progressHandler;
+          __downloader.DownloadFileCompleted -= completedHandler;
         }
 
         __downloader = value;
-        if ((__downloader != null))
+        if (__downloader != null)
         {
-          __downloader.DownloadProgressChanged += DownloadProgressChangedEventHandler;
-          __downloader.DownloadFileCompleted += AsyncCompletedEventHandler;
+          __downloader.DownloadProgressChanged += progressHandler;
+          __downloader.DownloadFileCompleted += completedHandler;
         }
       }
     }
@@ -84,8 +84,8 @@ namespace UpdateIxmenex
     public Downloader()
     {
       _unZipper = new UnZipWithProgress();
-      System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12;
-      System.Net.WebRequest.DefaultWebProxy = null;
+      ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
+      WebRequest.DefaultWebProxy = null;
       _downloader = new WebClient();
       _downloader.Proxy = null;
 
@@ -181,15 +181,15 @@ namespace UpdateIxmenex
       Error = ex;
       ReportProgress(ProgressStatuses.Error);
 
-      Action<string> DeleteAndRetry = (fn) => {
-        DAL.Retries.Retry(() => { FileUtils.DeleteFile(fn); }, "is being used", 1000, 5, 1.5);
+      Action<string> deleteAndRetry = (fn) => {
+        Retries.Retry(() => { FileUtils.DeleteFile(fn); }, "is being used", 1000, 5, 1.5);
       };
 
       // get rid of files if they exist
       if (_uv != null)
       {
-        DeleteAndRetry(_uv.ZipFileName());
-        DeleteAndRetry(_uv.ChangeLogFileName());
+        deleteAndRetry(_uv.ZipFileName());
+        deleteAndRetry(_uv.ChangeLogFileName());
         _uv.SetStatus(UpdateVersion.Statuses.Invalid);
       }
 
@@ -243,13 +243,13 @@ namespace UpdateIxmenex
       [MethodImpl(MethodImplOptions.Synchronized)]
       set
       {
-        UnZipWithProgress.ProgressEventHandler epr = new UnZipWithProgress.ProgressEventHandler(_unzipper_Progress);
+        UnZipWithProgress.ProgressEventHandler progressHandler = _unzipper_Progress;
         if (__unZipper != null)
-          __unZipper.Progress -= epr;
+          __unZipper.Progress -= progressHandler;
 
         __unZipper = value;
         if (__unZipper != null)
-          __unZipper.Progress += epr;
+          __unZipper.Progress += progressHandler;
       }
     }
 
