@@ -55,7 +55,8 @@ namespace DAL.Models
     public string GetFolderName() => Path.Combine(Settings.VersionsFolder, Version);
     public string ZipFileName() => Path.Combine(GetFolderName(), Version + ".zip");
     public string ChangeLogFileName() => Path.Combine(GetFolderName(), "changelog.txt");
-    public Uri ZipUri() => new Uri($"{Settings.UpdateUrl.TrimEnd('/')}/{Version}.zip");
-    public Uri ChangeLogUri() => new Uri($"{Settings.UpdateUrl.TrimEnd('/')}/{Version}.changelog.txt");
+    public Uri ZipUri() => ServerUri(Version + ".zip");
+    public Uri ChangeLogUri() => ServerUri(Version + ".changelog.txt");
+    private static Uri ServerUri(string file) => new Uri($"{Settings.UpdateUrl.TrimEnd('/')}/{file}");
   }
 }
